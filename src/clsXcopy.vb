@@ -56,8 +56,6 @@ Public Class clsXcopy
         With BGRead
             .WorkerSupportsCancellation = True
             .WorkerReportsProgress = True
-            AddHandler .DoWork, AddressOf BGRead_DoWork
-            AddHandler .RunWorkerCompleted, AddressOf BGRead_Done
             .RunWorkerAsync()
         End With
         ' BGWrite is only configured here. XCopy starts it once the cache passes a third of its
@@ -65,8 +63,6 @@ Public Class clsXcopy
         With BGWrite
             .WorkerSupportsCancellation = True
             .WorkerReportsProgress = True
-            AddHandler .DoWork, AddressOf BGWrite_DoWork
-            AddHandler .RunWorkerCompleted, AddressOf BGWrite_Done
         End With
         Exit Sub
 ErrHandler:
@@ -90,7 +86,7 @@ ErrHandler:
     ''' Each source tree is read in turn. Any files still cached are written on this thread before
     ''' the next source starts.
     ''' </summary>
-    Private Sub BGRead_DoWork()
+    Private Sub BGRead_DoWork(sender As Object, e As DoWorkEventArgs) Handles BGRead.DoWork
         For Each strSource As String In cJob.ParsedSources
             LoadedCount = 0
             CurrentCacheUse = 0
@@ -144,7 +140,7 @@ ErrHandler:
         Next
     End Sub
 
-    Private Sub BGWrite_DoWork()
+    Private Sub BGWrite_DoWork(sender As Object, e As DoWorkEventArgs) Handles BGWrite.DoWork
         If WritingBuffer Then Exit Sub
         WriteBuffer()
     End Sub
@@ -152,7 +148,7 @@ ErrHandler:
     ''' <summary>
     ''' When stopped, CopyStopped is raised first. FinishedCopy is raised in either case.
     ''' </summary>
-    Private Sub BGRead_Done()
+    Private Sub BGRead_Done(sender As Object, e As RunWorkerCompletedEventArgs) Handles BGRead.RunWorkerCompleted
         If mvarStopCopy = True Then
             RaiseEvent CopyStopped()
         End If
@@ -162,7 +158,7 @@ ErrHandler:
         RaiseEvent FinishedCopy()
     End Sub
 
-    Private Sub BGWrite_Done()
+    Private Sub BGWrite_Done(sender As Object, e As RunWorkerCompletedEventArgs) Handles BGWrite.RunWorkerCompleted
     End Sub
 
     Public Sub StopCopy()
