@@ -99,9 +99,9 @@ ErrHandler:
             If CopyFolderRecursed(strSource, cJob.Dest(strSource)) = True Then
                 ' everything is cached and ready to write to the destination files
                 RaiseEvent Progress("Reading thread finished for " & strSource)
-                ' WriteBuffer returns at once while the writer holds WritingBuffer, so wait for it
-                ' to finish before flushing what is left.
-                Do While WritingBuffer = True
+                ' WriteBuffer returns at once while the writer holds WritingBuffer, so wait for the
+                ' writer to finish before flushing what is left. Only this thread starts it.
+                Do While WritingBuffer = True Or BGWrite.IsBusy
                     ' just wait until we are done
                     clsShared.cDelay.DoEvents()
                 Loop
@@ -196,14 +196,10 @@ ErrHandler:
         Public Destfolder As String
     End Class
 
-    ''' <summary>
-    ''' ReadMaxCache converts a Long to Integer, which overflows once the CacheMem setting exceeds
-    ''' 2147.
-    ''' </summary>
-    Public Function ReadCacheUse() As Integer
+    Public Function ReadCacheUse() As Long
         Return CurrentCacheUse
     End Function
-    Public Function ReadMaxCache() As Integer
+    Public Function ReadMaxCache() As Long
         Return CacheMem_MB
     End Function
     Public Function ReadLoadedCount() As Integer
@@ -440,12 +436,15 @@ ErrHandler:
                     ' The reader blocks here until the writer frees memory and file slots.
                     Do While RemainingCache < CacheMemLowWater
                         clsShared.cDelay.DoEvents()
+                        ' The writer may have ended its run after the check above, so start it again.
+                        If BGWrite.IsBusy = False Then BGWrite.RunWorkerAsync()
                     Loop
                     If LoadedCount > CacheFilesHighWater Then
                         RaiseEvent Progress("Waiting for writes to catch up")
                     End If
                     Do While LoadedCount > CacheFilesHighWater
                         clsShared.cDelay.DoEvents()
+                        If BGWrite.IsBusy = False Then BGWrite.RunWorkerAsync()
                     Loop
                 End If
                 If mvarStopCopy = True Then
@@ -454,13 +453,15 @@ ErrHandler:
                 Try
                     If SourceFile.LoadContent Then
                         objFileDetails = New clsFileDetails(SourceFile, DestFolder)
-                        colCache.Add(objFileDetails)
-                        ' The same lFileSize is subtracted in WriteBuffer, keeping CurrentCacheUse
-                        ' and RemainingCache in step.
-                        CurrentCacheUse += SourceFile.lFileSize
-                        RemainingCache = CacheMem_MB - CurrentCacheUse
+                        SyncLock colCache
+                            colCache.Add(objFileDetails)
+                            ' The same lFileSize is subtracted in WriteBuffer, keeping CurrentCacheUse
+                            ' and RemainingCache in step.
+                            CurrentCacheUse += SourceFile.lFileSize
+                            RemainingCache = CacheMem_MB - CurrentCacheUse
+                            LoadedCount += 1
+                        End SyncLock
                         RaiseEvent Progress("Read " & SourceFile.strFilenameOnly)
-                        LoadedCount += 1
                         clsShared.cDelay.RegularDoEvents()
                     Else
                         AllFilesOK = False
@@ -515,24 +516,28 @@ ErrHandler:
     ''' and is counted in CopyCount.
     ''' </summary>
     Private Function WriteBuffer() As Boolean
-        If WritingBuffer Then
-            ' already writing - leave driver to handle it
-            Exit Function
-        End If
-        WritingBuffer = True
+        SyncLock colCache
+            If WritingBuffer Then
+                ' already writing - leave driver to handle it
+                Exit Function
+            End If
+            WritingBuffer = True
+        End SyncLock
         WriteBuffer = True
         Dim objFileDetails As clsFileDetails
 
         Dim DestFolder As String
         Dim SourceFile As clsFileType
         Do While colCache.Count > 0
-            objFileDetails = colCache(1)
-            SourceFile = objFileDetails.SourceFile
-            DestFolder = objFileDetails.Destfolder
-            LoadedCount -= 1
-            CurrentCacheUse = CurrentCacheUse - SourceFile.lFileSize
-            RemainingCache = CacheMem_MB - CurrentCacheUse
-            colCache.Remove(1)
+            SyncLock colCache
+                objFileDetails = colCache(1)
+                SourceFile = objFileDetails.SourceFile
+                DestFolder = objFileDetails.Destfolder
+                LoadedCount -= 1
+                CurrentCacheUse = CurrentCacheUse - SourceFile.lFileSize
+                RemainingCache = CacheMem_MB - CurrentCacheUse
+                colCache.Remove(1)
+            End SyncLock
             Dim DestFilename As String = IO.Path.Combine(DestFolder, SourceFile.strFilenameOnly)
             Try
                 System.IO.File.WriteAllBytes(DestFilename, SourceFile.strContent)
