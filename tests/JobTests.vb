@@ -268,7 +268,8 @@ Public Class JobTests
         Dim cRun As New clsCopyRun
         cRun.Run(cJob)
         Assert.Equal({"HowToRestore.zip"}, Names("diff/src"))
-        Assert.Contains(Path.Combine(strRoot, "primary/src/stale.txt"), ReadRecovery("diff/src/HowToRestore.zip"))
-        Assert.Contains(Path.Combine(strRoot, "primary/src/same.txt"), ReadRecovery("diff/src/HowToRestore.zip"))
+        Dim strRecovery As String = ReadRecovery("diff/src/HowToRestore.zip")
+        Assert.Contains(Path.Combine(strRoot, "primary/src/stale.txt"), strRecovery)
+        Assert.Contains(Path.Combine(strRoot, "primary/src/same.txt"), strRecovery)
     End Sub
 End Class

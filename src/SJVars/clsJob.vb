@@ -17,34 +17,42 @@ Namespace Global.SJVars
         Public ExcludeExt As String = ""
         Public AfterDate As Date
 
+        Private Shared Function AsFolder(ByVal strFolder As String) As String
+            Return IO.Path.TrimEndingDirectorySeparator(strFolder.Trim) & IO.Path.DirectorySeparatorChar
+        End Function
+
         Private Shared Function ParseFolders(ByVal strLines As String) As List(Of String)
             Dim colFolders As New List(Of String)
             For Each strLine As String In strLines.Split(ControlChars.Lf)
-                If strLine.Trim <> "" Then colFolders.Add(IO.Path.TrimEndingDirectorySeparator(strLine.Trim) & IO.Path.DirectorySeparatorChar)
+                If strLine.Trim <> "" Then colFolders.Add(AsFolder(strLine))
             Next
             Return colFolders
+        End Function
+
+        ''' <summary>
+        ''' The source's own folder name under strRoot, ending with the separator.
+        ''' </summary>
+        Private Shared Function SourceUnder(ByVal strRoot As String, ByVal strSource As String) As String
+            Return AsFolder(IO.Path.Combine(strRoot, IO.Path.GetFileName(IO.Path.TrimEndingDirectorySeparator(strSource))))
         End Function
 
         Public Function ParsedSources() As List(Of String)
             Return ParseFolders(Sources)
         End Function
 
-        ''' <summary>
-        ''' The source's own folder name under Destination, ending with the separator.
-        ''' </summary>
         Public Function Dest(ByVal strSource As String) As String
-            Return IO.Path.Combine(Destination, IO.Path.GetFileName(IO.Path.TrimEndingDirectorySeparator(strSource))) & IO.Path.DirectorySeparatorChar
+            Return SourceUnder(Destination, strSource)
         End Function
 
         ''' <summary>
         ''' Where a full run to DifferentialPrimary put the same source.
         ''' </summary>
         Public Function ParsedDifferentialPrimary(ByVal strSource As String) As String
-            Return IO.Path.Combine(DifferentialPrimary, IO.Path.GetFileName(IO.Path.TrimEndingDirectorySeparator(strSource))) & IO.Path.DirectorySeparatorChar
+            Return SourceUnder(DifferentialPrimary, strSource)
         End Function
 
         Public Function ExcludeThisFolder(ByVal strFolder As String) As Boolean
-            Return ParseFolders(ExcludeFolders).Contains(IO.Path.TrimEndingDirectorySeparator(strFolder) & IO.Path.DirectorySeparatorChar)
+            Return ParseFolders(ExcludeFolders).Contains(AsFolder(strFolder))
         End Function
     End Class
 End Namespace
