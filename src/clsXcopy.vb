@@ -391,7 +391,7 @@ ErrHandler:
             End Try
 
             ' Pausing is checked once per file, after the decision and before any copy or load.
-            Do While mvarPaused = True
+            Do While mvarPaused = True And mvarStopCopy = False
                 ' do nothing if copying is paused
                 clsShared.cDelay.DoEvents()
             Loop
@@ -433,8 +433,9 @@ ErrHandler:
                     If RemainingCache < CacheMemLowWater Then
                         RaiseEvent Progress("Waiting for writes to catch up")
                     End If
-                    ' The reader blocks here until the writer frees memory and file slots.
-                    Do While RemainingCache < CacheMemLowWater
+                    ' The reader blocks here until the writer frees memory and file slots, or until the
+                    ' copy stops.
+                    Do While RemainingCache < CacheMemLowWater And mvarStopCopy = False
                         clsShared.cDelay.DoEvents()
                         ' The writer may have ended its run after the check above, so start it again.
                         If BGWrite.IsBusy = False Then BGWrite.RunWorkerAsync()
@@ -442,7 +443,7 @@ ErrHandler:
                     If LoadedCount > CacheFilesHighWater Then
                         RaiseEvent Progress("Waiting for writes to catch up")
                     End If
-                    Do While LoadedCount > CacheFilesHighWater
+                    Do While LoadedCount > CacheFilesHighWater And mvarStopCopy = False
                         clsShared.cDelay.DoEvents()
                         If BGWrite.IsBusy = False Then BGWrite.RunWorkerAsync()
                     Loop
@@ -475,6 +476,7 @@ ErrHandler:
             End If
             If mvarStopCopy Then
                 StopAll()
+                Exit For
             End If
         Next
         ' raise any notifications

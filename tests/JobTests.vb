@@ -190,6 +190,19 @@ Public Class JobTests
         AssertSameTree("src", "dest/src")
         Assert.Equal(2, cRun.cXcopy.CopyCount)
         Assert.Equal(2, cRun.colEvents.Where(Function(s) s = "FinishedCopy").Count)
+        For i As Integer = 1 To 3
+            MakeFile("many/" & i, New String("m"c, 70000))
+        Next
+        AddHandler cRun.cXcopy.DoingFolder, Sub(f)
+                                                cRun.cXcopy.PauseUnpause()
+                                                cRun.cXcopy.StopCopy()
+                                            End Sub
+        Dim cJob As clsJob = NewJob("paused")
+        cJob.Sources = Path.Combine(strRoot, "many")
+        cRun.Run(cJob)
+        Assert.Equal({"CopyStopped", "FinishedCopy"}, cRun.colEvents.Skip(cRun.colEvents.Count - 2))
+        ' Only the file in hand when the copy stops is still copied.
+        Assert.True(cRun.cXcopy.CopyCount <= 1)
     End Sub
 
     <Fact>
