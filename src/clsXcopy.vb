@@ -96,7 +96,7 @@ ErrHandler:
             RecoveryFile = IO.Path.Combine(cJob.Dest(strSource), "HowToRestore.txt")
             cFile.EraseFile(RecoveryFile)
             cFile.EraseFile(cFile.FileWithoutExt(RecoveryFile) & ".zip")
-            If CopyFolderRecursed(strSource, cJob.Dest(strSource)) = True Then
+            If CopyFolderRecursed(strSource, cJob.Dest(strSource)) = True Or mvarStopCopy = False Then
                 ' everything is cached and ready to write to the destination files
                 RaiseEvent Progress("Reading thread finished for " & strSource)
                 ' WriteBuffer returns at once while the writer holds WritingBuffer, so wait for the
@@ -227,8 +227,8 @@ ErrHandler:
 
     ''' <summary>
     ''' Returns True on success and for excluded or NoBackup.ycp folders. It returns False when
-    ''' stopped on entry, on an exception, or when a subfolder fails. On False the caller skips the
-    ''' final flush and the differential step.
+    ''' stopped on entry, on an exception, or when a subfolder fails. When stopped the caller skips
+    ''' the final flush and the differential step.
     ''' </summary>
     Private Function CopyFolderRecursed(ByVal SourceFolder As String, ByVal DestFolder As String) As Boolean
         Try

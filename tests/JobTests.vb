@@ -245,6 +245,15 @@ Public Class JobTests
         Dim strLogText As String = File.ReadAllText(strLog)
         Assert.Contains("in StartCopy", strLogText)
         Assert.Contains("in CopyFile", strLogText)
+        File.Delete(strIni)
+        MakeFile("two/t.txt", "t")
+        MakeFile("two/sub/u.txt", "u")
+        MakeFile("dest/two/sub", "a file where the folder goes")
+        Dim cJob As clsJob = NewJob("dest")
+        cJob.Sources = Path.Combine(strRoot, "two")
+        cRun.Run(cJob)
+        Assert.True(cRun.Has("ErrorRpt Error copying sub"))
+        Assert.True(File.Exists(Path.Combine(strRoot, "dest/two/t.txt")))
     End Sub
 
     <Fact>
