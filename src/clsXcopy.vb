@@ -91,6 +91,7 @@ ErrHandler:
             LoadedCount = 0
             CurrentCacheUse = 0
             RemainingCache = CacheMem_MB
+            colRecovery.Clear()
             CurrentSourceFolder = strSource
             ' begin copying files in this foldertree
             RecoveryFile = IO.Path.Combine(cJob.Dest(strSource), "HowToRestore.txt")

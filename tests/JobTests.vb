@@ -135,7 +135,9 @@ Public Class JobTests
         MakeFile("src/u.txt", "unchanged")
         MakeFile("src/sub/u2.txt", "unchanged too")
         Dim strC As String = MakeFile("src/c.txt", "before")
+        MakeFile("two/t.txt", "two")
         Dim cJob As clsJob = NewJob("primary")
+        cJob.Sources = strSrc & vbLf & Path.Combine(strRoot, "two")
         cJob.OnlyCopyNewer = True
         Dim cRun As New clsCopyRun
         cRun.Run(cJob)
@@ -151,6 +153,7 @@ Public Class JobTests
         Assert.Contains(Path.Combine(strRoot, "primary/src/u.txt"), strRecovery)
         Assert.Contains(Path.Combine(strRoot, "primary/src/sub/u2.txt"), strRecovery)
         Assert.DoesNotContain("c.txt", strRecovery)
+        Assert.DoesNotContain("u.txt", ReadRecovery("diff/two/HowToRestore.zip"))
     End Sub
 
     <Fact>
