@@ -400,7 +400,7 @@ ErrHandler:
             ' Skipped files count toward FileCount but not CopyCount.
             If blnCopy = False Then
                 ' just log copy count - no more to do
-                mvarFilesProcessed += 1
+                Threading.Interlocked.Increment(mvarFilesProcessed)
                 Continue For
             End If
             Dim FileSize As Long = SourceFile.lFileSize
@@ -417,8 +417,8 @@ ErrHandler:
                             RaiseEvent ErrorRpt("Error copying to " & DestFilename, New Exception("Error copying"))
                         End If
                     End If
-                    mvarFilesProcessed += 1
-                    mVarCopyCount += 1
+                    Threading.Interlocked.Increment(mvarFilesProcessed)
+                    Threading.Interlocked.Increment(mVarCopyCount)
                 Catch ex As Exception
                     RaiseEvent Progress("COPY FAILED")
                     RaiseEvent ErrorRpt("Error copying " & DestFilename, ex)
@@ -554,8 +554,8 @@ ErrHandler:
                 RaiseEvent ErrorRpt("ERROR writing " & SourceFile.strFilenameOnly, Ex)
                 WriteBuffer = False
             End Try
-            mvarFilesProcessed += 1
-            mVarCopyCount += 1
+            Threading.Interlocked.Increment(mvarFilesProcessed)
+            Threading.Interlocked.Increment(mVarCopyCount)
             ' When stopped, files still in the cache stay unwritten.
             If mvarStopCopy Then
                 BGWrite.CancelAsync()
