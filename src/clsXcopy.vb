@@ -471,6 +471,7 @@ ErrHandler:
                         RaiseEvent ErrorRpt("Error copying " & SourceFile.strFilenameOnly, New Exception("Error copying files"))
                     End If
                 Catch ex As Exception
+                    AllFilesOK = False
                     RaiseEvent Progress("Reading " & strFile & " ... FAILED")
                     RaiseEvent ErrorRpt("Error copying " & SourceFile.strFilenameOnly, ex)
                 End Try
