@@ -39,12 +39,12 @@ Public Class clsXcopy
         mVarCopyCount = 0
 
         ' calculate cache limits
-        CacheCount = clsShared.cSettings.sGet("CacheCount", 250)
+        CacheCount = clsShared.cSettings.sGet("CacheCount", DEFAULT_CACHE_COUNT)
         ' The setting is scaled by 1000, so the default 65 gives 65000, which is compared directly
         ' with each file's size.
-        MaxCacheFileSize_KB = (clsShared.cSettings.sGet("MaxCacheFileSize", 65) * 1000)
+        MaxCacheFileSize_KB = (clsShared.cSettings.sGet("MaxCacheFileSize", DEFAULT_MAX_FILE_SIZE_KB) * 1000)
         ' The default 16 gives 16,000,000.
-        CacheMem_MB = (clsShared.cSettings.sGet("CacheMem", 16) * 1000000)
+        CacheMem_MB = (clsShared.cSettings.sGet("CacheMem", DEFAULT_CACHE_SIZE_MB) * 1000000)
         ' With the defaults, the reader waits once less than 2,400,000 remains free.
         CacheMemLowWater = CacheMem_MB * 0.15
         ' 250 * 0.95 = 237.5, which is stored in a Long as 238.
