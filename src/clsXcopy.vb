@@ -42,16 +42,16 @@ Public Class clsXcopy
         CacheCount = clsShared.cSettings.sGet("CacheCount", DEFAULT_CACHE_COUNT)
         ' The setting is scaled by 1000, so the default 65 gives 65000, which is compared directly
         ' with each file's size.
-        MaxCacheFileSize_KB = (clsShared.cSettings.sGet("MaxCacheFileSize", DEFAULT_MAX_FILE_SIZE_KB) * 1000)
+        MaxCacheFileSize = (clsShared.cSettings.sGet("MaxCacheFileSize", DEFAULT_MAX_FILE_SIZE_KB) * 1000)
         ' The default 16 gives 16,000,000.
-        CacheMem_MB = (clsShared.cSettings.sGet("CacheMem", DEFAULT_CACHE_SIZE_MB) * 1000000)
+        CacheMem = (clsShared.cSettings.sGet("CacheMem", DEFAULT_CACHE_SIZE_MB) * 1000000)
         ' With the defaults, the reader waits once less than 2,400,000 remains free.
-        CacheMemLowWater = CacheMem_MB * 0.15
+        CacheMemLowWater = CacheMem * 0.15
         ' 250 * 0.95 = 237.5, which is stored in a Long as 238.
         CacheFilesHighWater = CacheCount * 0.95
         LoadedCount = 0
         CurrentCacheUse = 0
-        RemainingCache = CacheMem_MB
+        RemainingCache = CacheMem
 
         With BGRead
             .WorkerSupportsCancellation = True
@@ -90,7 +90,7 @@ ErrHandler:
         For Each strSource As String In cJob.ParsedSources
             LoadedCount = 0
             CurrentCacheUse = 0
-            RemainingCache = CacheMem_MB
+            RemainingCache = CacheMem
             colRecovery.Clear()
             CurrentSourceFolder = strSource
             ' begin copying files in this foldertree
@@ -175,8 +175,8 @@ ErrHandler:
     ' cache stuff
     Private mVarCopyCount As Integer
     Private CacheCount As Integer '250
-    Private MaxCacheFileSize_KB As Long ' 65000
-    Private CacheMem_MB As Long '16000000
+    Private MaxCacheFileSize As Long ' 65000
+    Private CacheMem As Long '16000000
     Private RemainingCache As Long
     Private CacheMemLowWater As Long
     Private CacheFilesHighWater As Long
@@ -201,7 +201,7 @@ ErrHandler:
         Return CurrentCacheUse
     End Function
     Public Function ReadMaxCache() As Long
-        Return CacheMem_MB
+        Return CacheMem
     End Function
     Public Function ReadLoadedCount() As Integer
         Return LoadedCount
@@ -406,7 +406,7 @@ ErrHandler:
             Dim FileSize As Long = SourceFile.lFileSize
 
             ' Files at or above the threshold (65000 by default) bypass the cache.
-            If FileSize >= MaxCacheFileSize_KB Then
+            If FileSize >= MaxCacheFileSize Then
                 ' file is too big for buffer, so just copy the conventional way
                 RaiseEvent Progress("Copying " & strFile)
                 Try
@@ -460,7 +460,7 @@ ErrHandler:
                             ' The same lFileSize is subtracted in WriteBuffer, keeping CurrentCacheUse
                             ' and RemainingCache in step.
                             CurrentCacheUse += SourceFile.lFileSize
-                            RemainingCache = CacheMem_MB - CurrentCacheUse
+                            RemainingCache = CacheMem - CurrentCacheUse
                             LoadedCount += 1
                         End SyncLock
                         RaiseEvent Progress("Read " & SourceFile.strFilenameOnly)
@@ -539,7 +539,7 @@ ErrHandler:
                 DestFolder = objFileDetails.Destfolder
                 LoadedCount -= 1
                 CurrentCacheUse = CurrentCacheUse - SourceFile.lFileSize
-                RemainingCache = CacheMem_MB - CurrentCacheUse
+                RemainingCache = CacheMem - CurrentCacheUse
                 colCache.Remove(1)
             End SyncLock
             Dim DestFilename As String = IO.Path.Combine(DestFolder, SourceFile.strFilenameOnly)
