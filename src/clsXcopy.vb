@@ -338,7 +338,6 @@ ErrHandler:
         Dim AllFilesOK As Boolean = True
         Dim UpToDate As Integer = 0
         Dim Deleted As Integer = 0
-        Dim TotalFiles As Integer = AllFiles.Count
         Dim objFileDetails As clsFileDetails
         For Each strFile As String In AllFiles
             Dim DestFilename As String = IO.Path.Combine(DestFolder, strFile)
